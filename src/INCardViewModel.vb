@@ -35,3 +35,11 @@ Public Class ConfigureTwoFactorViewModel
     Public Property Providers As ICollection(Of SelectListItem)
 
 End Class
+
+Public Class INcardsms
+    Public Property FLname As String
+    Public Property PersonalID As String
+    Public Property Number As String
+    Public Property Email As String
+    Public Property smscode As String
+End Class

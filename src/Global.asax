@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.asax.vb" Inherits="Feedback.MvcApplication" Language="VB" %>
