@@ -124,7 +124,7 @@ Public Class HomeController
         Try
 
             If Mcard.Number Is Nothing Then
-                Return RedirectToAction("Incard")
+                Return RedirectToAction("Card")
             End If
 
             If ModelState.IsValid Then
@@ -284,6 +284,17 @@ Public Class HomeController
     End Function
     Function About() As ActionResult
 
+        Return View()
+    End Function
+
+    Function Login(Optional UserName As String = Nothing, Optional Password As String = Nothing)
+        If UserName IsNot Nothing Then
+            If FormsAuthentication.Authenticate(UserName, Password) Then
+                FormsAuthentication.SetAuthCookie(UserName, False)
+                Return Redirect(FormsAuthentication.GetRedirectUrl(UserName, False))
+            End If
+            ViewData("ERR") = "მომხმარებლის სახელი ან პაროლი არასწორია"
+        End If
         Return View()
     End Function
 
