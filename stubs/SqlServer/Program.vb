@@ -103,9 +103,9 @@ Module Program
                 Dim max = BitConverter.ToUInt16(m, p + 1)
                 p += 8
                 If max = &HFFFF Then
-                    Dim text As New MemoryStream, n As Integer
+                    Dim text As New MemoryStream, n As Integer, total = BitConverter.ToInt64(m, p)
                     p += 8
-                    If BitConverter.ToInt64(m, p - 8) <> -1 Then
+                    If total <> -1 Then
                         Do
                             n = BitConverter.ToInt32(m, p)
                             text.Write(m, p + 4, n)
