@@ -29,6 +29,8 @@ Public Class HomeController
 
     End Function
 
+    <HttpPost>
+    <ValidateAntiForgeryToken>
     <System.Web.Mvc.Authorize>
     Function Carddel(ByVal id As String)
         Try
@@ -129,7 +131,7 @@ Public Class HomeController
 
             If ModelState.IsValid Then
 
-                If Mcard.smscode = MYmodul.EXECsqlscalar(String.Format("select smsbody from tblsms where smstype=0 and smsnumber='{0}' order by smsdate desc", Mcard.Number.Replace("'", "''")), True).ToString Then
+                If String.Equals(Mcard.smscode, Convert.ToString(MYmodul.EXECsqlscalar(String.Format("select smsbody from tblsms where smstype=0 and smsnumber='{0}' order by smsdate desc", Mcard.Number.Replace("'", "''")), True))) Then
 
                     Dim CommandText As String = "INSERT INTO [dbo].[TBLcard] ([C_flname] ,[C_personalid] ,[C_phone] ,[C_email] ,[C_addip])
      VALUES (@C_flname ,@C_personalid ,@C_phone ,@C_email ,@C_addip)"
@@ -291,7 +293,7 @@ Public Class HomeController
         If UserName IsNot Nothing Then
             If FormsAuthentication.Authenticate(UserName, Password) Then
                 FormsAuthentication.SetAuthCookie(UserName, False)
-                Return Redirect(FormsAuthentication.GetRedirectUrl(UserName, False))
+                Return Redirect(If(Request("ReturnUrl") Is Nothing, FormsAuthentication.DefaultUrl, FormsAuthentication.GetRedirectUrl(UserName, False)))
             End If
             ViewData("ERR") = "მომხმარებლის სახელი ან პაროლი არასწორია"
         End If

@@ -18,10 +18,11 @@ Public Class StaffTests
     <Fact>
     Sub SignInRefusesAWrongPasswordAndGoesOnWhereItWasHeaded()
         Dim c = Client()
-        Dim login = Location(c.GetAsync("/Home/Carddel/x").Result)
-        Assert.Equal("/Home/Login?ReturnUrl=%2fHome%2fCarddel%2fx", login)
+        Dim login = Location(c.GetAsync("/Home/Cardedit/x").Result)
+        Assert.Equal("/Home/Login?ReturnUrl=%2fHome%2fCardedit%2fx", login)
         Assert.Contains("პაროლი არასწორია", Text(Post(c, login, "UserName", "staff", "Password", "wrong")))
-        Assert.Equal("/Home/Carddel/x", Location(Post(c, login, "UserName", "staff", "Password", "staff")))
+        Assert.Equal("/Home/Cardedit/x", Location(Post(c, login, "UserName", "staff", "Password", "staff")))
+        Assert.Equal("/", Location(Post(Client(), "/Home/Login", "UserName", "staff", "Password", "staff")))
     End Sub
 
     <Fact>
@@ -55,9 +56,15 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Sub ADeleteRemovesTheCard()
-        Dim id = NewCard("წასაშლელი")
-        Assert.Equal("/", Location(SignIn().GetAsync("/Home/Carddel/" & id.ToString()).Result))
-        Assert.Equal(0, MYmodul.EXECsqlscalar(String.Format("select count(*) from TBLcard where id='{0}'", id)))
+    Sub ADeleteTakesTheListsPostedFormAndNotALink()
+        Dim url = "/Home/Carddel/" & NewCard("წასაშლელი").ToString()
+        Dim count = Function() MYmodul.EXECsqlscalar(String.Format("select count(*) from TBLcard where id='{0}'", url.Substring(14)))
+        Dim c = SignIn()
+        c.GetAsync(url).Wait()
+        Post(c, url)
+        Assert.Equal(1, count())
+        Dim token = System.Text.RegularExpressions.Regex.Match(Text(c.GetAsync("/Home/Index").Result), url & """><input name=""__RequestVerificationToken"" type=""hidden"" value=""([^""]+)").Groups(1).Value
+        Assert.Equal("/", Location(Post(c, url, "__RequestVerificationToken", token)))
+        Assert.Equal(0, count())
     End Sub
 End Class

@@ -1,6 +1,7 @@
 @ModelType System.Data.DataView
 @Code
     Dim columns As List(Of DataColumn) = Model.Table.Columns.Cast(Of DataColumn).Where(Function(c) c.ColumnName <> "_fi").ToList()
+    Dim token = Html.AntiForgeryToken()
 End Code
 <h2>ბარათები</h2>
 <form method="get">
@@ -18,7 +19,7 @@ End Code
             @For Each c As DataColumn In columns
                 @<td>@r(c.ColumnName)</td>
             Next
-            <td>@Html.ActionLink("რედაქტირება", "Cardedit", New With {.id = r("id")}) @Html.ActionLink("წაშლა", "Carddel", New With {.id = r("id")})</td>
+            <td>@Html.ActionLink("რედაქტირება", "Cardedit", New With {.id = r("id")}) <form method="post" action="@Url.Action("Carddel", New With {.id = r("id")})">@token<input type="submit" value="წაშლა" /></form></td>
         </tr>
     Next
 </table>
