@@ -57,8 +57,9 @@ Public Class StaffTests
 
     <Fact>
     Sub ADeleteTakesTheListsPostedFormAndNotALink()
-        Dim url = "/Home/Carddel/" & NewCard("წასაშლელი").ToString()
-        Dim count = Function() MYmodul.EXECsqlscalar(String.Format("select count(*) from TBLcard where id='{0}'", url.Substring(14)))
+        Dim id = NewCard("წასაშლელი")
+        Dim url = "/Home/Carddel/" & id.ToString()
+        Dim count = Function() MYmodul.EXECsqlscalar(String.Format("select count(*) from TBLcard where id='{0}'", id))
         Dim c = SignIn()
         c.GetAsync(url).Wait()
         Post(c, url)
