@@ -16,11 +16,11 @@ Public Class HomeController
             ViewData("dtdan") = dtdan.ToString("yyyy-MM-dd")
             ViewData("dtmde") = dtmde.ToString("yyyy-MM-dd")
             ViewData("filt") = txtfilter
-            Dim U As String = String.Format(" [მოთხოვნის თარიღი] between '{0}' and '{1}' ", dtdan.ToString("yyyy-MM-dd"), dtmde.ToString("yyyy-MM-dd"))
+            Dim Condition As String = String.Format(" [მოთხოვნის თარიღი] between '{0}' and '{1}' ", dtdan.ToString("yyyy-MM-dd"), dtmde.ToString("yyyy-MM-dd"))
 
-            If txtfilter.ToString <> "" Then U = U & String.Format(" and _fi like N'%{0}%'", txtfilter.Replace("'", "''"))
+            If txtfilter.ToString <> "" Then Condition = Condition & String.Format(" and _fi like N'%{0}%'", txtfilter.Replace("'", "''"))
 
-            Dim DTview As DataView = MYmodul.dataselect(String.Format("select * from vi_card where {0} order by [მოთხოვნის თარიღი] desc", U), "", "", True).DefaultView
+            Dim DTview As DataView = MYmodul.dataselect(String.Format("select * from vi_card where {0} order by [მოთხოვნის თარიღი] desc", Condition), "", "", True).DefaultView
             Return View(DTview)
         Else
             Return RedirectToAction("Card")
@@ -78,19 +78,19 @@ Public Class HomeController
 
     <HttpPost>
     <System.Web.Mvc.Authorize>
-    Function Cardedit(ByVal bb As INcard)
+    Function Cardedit(ByVal Mcard As INcard)
         Try
 
             If ModelState.IsValid Then
 
                 Dim MySqlParameter(5) As SqlParameter
-                MySqlParameter(0) = New SqlParameter("@id", bb.id)
-                MySqlParameter(1) = New SqlParameter("@C_flname", bb.FLname)
-                MySqlParameter(2) = New SqlParameter("@C_personalid", bb.PersonalID)
-                MySqlParameter(3) = New SqlParameter("@C_phone", bb.Number)
-                MySqlParameter(4) = New SqlParameter("@C_email", bb.Email)
-                If bb.Email Is Nothing Then MySqlParameter(4).Value = DBNull.Value
-                MySqlParameter(5) = New SqlParameter("@C_confirmed", bb.Confirmed)
+                MySqlParameter(0) = New SqlParameter("@id", Mcard.id)
+                MySqlParameter(1) = New SqlParameter("@C_flname", Mcard.FLname)
+                MySqlParameter(2) = New SqlParameter("@C_personalid", Mcard.PersonalID)
+                MySqlParameter(3) = New SqlParameter("@C_phone", Mcard.Number)
+                MySqlParameter(4) = New SqlParameter("@C_email", Mcard.Email)
+                If Mcard.Email Is Nothing Then MySqlParameter(4).Value = DBNull.Value
+                MySqlParameter(5) = New SqlParameter("@C_confirmed", Mcard.Confirmed)
 
 
                 Dim CommandText As String = "UPDATE [dbo].[TBLcard]  SET [C_flname] = @C_flname ,C_personalid = @C_personalid ,C_phone = @C_phone ,C_email = @C_email ,C_confirmed = @C_confirmed  WHERE id=@id"
@@ -98,15 +98,15 @@ Public Class HomeController
                 If MYmodul.EXECsql(CommandText, MySqlParameter, True) > 0 Then
                     Return RedirectToAction("Index")
                 Else
-                    Return View(bb)
+                    Return View(Mcard)
                 End If
 
             Else
-                Return View(bb)
+                Return View(Mcard)
             End If
 
         Catch ex As Exception
-            Return View(bb)
+            Return View(Mcard)
         End Try
     End Function
 
@@ -114,8 +114,8 @@ Public Class HomeController
         If Req.Number Is Nothing Then
             Return RedirectToAction("card")
         Else
-            Dim Im As New INcardsms With {.Email = Req.Email, .FLname = Req.FLname, .Number = Req.Number, .PersonalID = Req.PersonalID}
-            Return View(Im)
+            Dim Mcard As New INcardsms With {.Email = Req.Email, .FLname = Req.FLname, .Number = Req.Number, .PersonalID = Req.PersonalID}
+            Return View(Mcard)
         End If
 
     End Function
