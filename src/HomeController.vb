@@ -180,60 +180,58 @@ Public Class HomeController
     Public Function addfeedback(fch As String, fnote As String, bu As String, ph As String, qg As String) As Boolean
         Try
             Dim CommandText As String = ""
-            Dim CommandText1 As String = ""
             Dim mgid As Guid = Guid.NewGuid
             Dim MySqlParameter() As SqlParameter
 
 
             For Each chx As String In fch.Split(",")
 
-                CommandText1 = ""
                 If chx <> "" Then
-                    CommandText1 = String.Format("insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip], [bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip, @bu)")
+                    CommandText = "insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip], [bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip, @bu)"
                     ReDim MySqlParameter(4)
                     MySqlParameter(0) = New SqlParameter("@fgroupguid", mgid)
                     MySqlParameter(1) = New SqlParameter("@fquestion", MYmodul.EXECsqlscalar(String.Format("select top 1 fquestion from tblfquestion where fnum={0}", CInt(chx.Split("-")(0))), True))
                     MySqlParameter(2) = New SqlParameter("@fanswer", chx.Split("-")(1))
                     MySqlParameter(3) = New SqlParameter("@fip", Request.UserHostAddress.ToString)
                     MySqlParameter(4) = New SqlParameter("@bu", bu)
-                    MYmodul.EXECsql(CommandText1, MySqlParameter, True)
+                    MYmodul.EXECsql(CommandText, MySqlParameter, True)
 
                 End If
             Next
 
             If fnote <> "" Then
-                CommandText1 = String.Format("insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)")
+                CommandText = "insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)"
                 ReDim MySqlParameter(4)
                 MySqlParameter(0) = New SqlParameter("@fgroupguid", mgid)
                 MySqlParameter(1) = New SqlParameter("@fquestion", MYmodul.EXECsqlscalar(String.Format("select top 1 fquestion from tblfquestion where fnum={0}", 8), True))
                 MySqlParameter(2) = New SqlParameter("@fanswer", fnote)
                 MySqlParameter(3) = New SqlParameter("@fip", Request.UserHostAddress.ToString)
                 MySqlParameter(4) = New SqlParameter("@bu", bu)
-                MYmodul.EXECsql(CommandText1, MySqlParameter, True)
+                MYmodul.EXECsql(CommandText, MySqlParameter, True)
             End If
 
 
             If ph <> "" Then
-                CommandText1 = String.Format("insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)")
+                CommandText = "insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)"
                 ReDim MySqlParameter(4)
                 MySqlParameter(0) = New SqlParameter("@fgroupguid", mgid)
                 MySqlParameter(1) = New SqlParameter("@fquestion", MYmodul.EXECsqlscalar(String.Format("select top 1 fquestion from tblfquestion where fnum={0}", 9), True))
                 MySqlParameter(2) = New SqlParameter("@fanswer", ph)
                 MySqlParameter(3) = New SqlParameter("@fip", Request.UserHostAddress.ToString)
                 MySqlParameter(4) = New SqlParameter("@bu", bu)
-                MYmodul.EXECsql(CommandText1, MySqlParameter, True)
+                MYmodul.EXECsql(CommandText, MySqlParameter, True)
             End If
 
 
             If qg <> "" Then
-                CommandText1 = String.Format("insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)")
+                CommandText = "insert into tblfanswer ([fgroupguid] ,[fquestion] ,[fanswer] ,[fip],[bu]) values (@fgroupguid ,@fquestion ,@fanswer ,@fip,@bu)"
                 ReDim MySqlParameter(4)
                 MySqlParameter(0) = New SqlParameter("@fgroupguid", mgid)
                 MySqlParameter(1) = New SqlParameter("@fquestion", MYmodul.EXECsqlscalar(String.Format("select top 1 fquestion from tblfquestion where fnum={0}", 101), True))
                 MySqlParameter(2) = New SqlParameter("@fanswer", qg)
                 MySqlParameter(3) = New SqlParameter("@fip", Request.UserHostAddress.ToString)
                 MySqlParameter(4) = New SqlParameter("@bu", bu)
-                MYmodul.EXECsql(CommandText1, MySqlParameter, True)
+                MYmodul.EXECsql(CommandText, MySqlParameter, True)
             End If
 
 
