@@ -8,8 +8,8 @@ Public Class HomeController
 
         If User.Identity.IsAuthenticated = True Then
 
-            If dtdan.Date = "0001-01-01" Then dtdan = DateAdd(DateInterval.Month, -1, Now)
-            If dtmde.Date = "0001-01-01" Then dtmde = DateAdd(DateInterval.Day, 1, Now)
+            If dtdan.Date = Date.MinValue Then dtdan = DateAdd(DateInterval.Month, -1, Now)
+            If dtmde.Date = Date.MinValue Then dtmde = DateAdd(DateInterval.Day, 1, Now)
 
             If txtfilter Is Nothing Then txtfilter = ""
 
@@ -18,7 +18,7 @@ Public Class HomeController
             ViewData("filt") = txtfilter
             Dim Condition As String = String.Format(" [მოთხოვნის თარიღი] between '{0}' and '{1}' ", dtdan.ToString("yyyy-MM-dd"), dtmde.ToString("yyyy-MM-dd"))
 
-            If txtfilter.ToString <> "" Then Condition = Condition & String.Format(" and _fi like N'%{0}%'", txtfilter.Replace("'", "''"))
+            If txtfilter <> "" Then Condition = Condition & String.Format(" and _fi like N'%{0}%'", txtfilter.Replace("'", "''"))
 
             Dim DTview As DataView = MYmodul.dataselect(String.Format("select * from vi_card where {0} order by [მოთხოვნის თარიღი] desc", Condition), "", "", True).DefaultView
             Return View(DTview)
@@ -137,10 +137,10 @@ Public Class HomeController
      VALUES (@C_flname ,@C_personalid ,@C_phone ,@C_email ,@C_addip)"
                     Dim MySqlParameter(4) As SqlParameter
                     MySqlParameter(0) = New SqlParameter("@C_flname", Mcard.FLname)
-                    MySqlParameter(1) = New SqlParameter("@C_personalid", Mcard.PersonalID.ToString.Trim)
-                    MySqlParameter(2) = New SqlParameter("@C_phone", Mcard.Number.ToString.Trim)
+                    MySqlParameter(1) = New SqlParameter("@C_personalid", Mcard.PersonalID.Trim)
+                    MySqlParameter(2) = New SqlParameter("@C_phone", Mcard.Number.Trim)
                     MySqlParameter(3) = New SqlParameter("@C_email", DBNull.Value)
-                    If Mcard.Email IsNot Nothing Then MySqlParameter(3).Value = Mcard.Email.ToString.Trim
+                    If Mcard.Email IsNot Nothing Then MySqlParameter(3).Value = Mcard.Email.Trim
                     MySqlParameter(4) = New SqlParameter("@C_addip", Request.UserHostAddress.ToString)
 
                     If MYmodul.EXECsql(CommandText, MySqlParameter, True) > 0 Then
@@ -251,12 +251,12 @@ Public Class HomeController
     Function Card(ByVal Mcard As INcard)
         If ModelState.IsValid Then
 
-            If MYmodul.EXECsqlscalar(String.Format("select count(*) from tblcard where c_personalid='{0}'", Mcard.PersonalID.ToString.Trim.Replace("'", "''")), True) > 0 Then
+            If MYmodul.EXECsqlscalar(String.Format("select count(*) from tblcard where c_personalid='{0}'", Mcard.PersonalID.Trim.Replace("'", "''")), True) > 0 Then
                 ViewData("ERR") = "მომხმარებელი მონიშნული პირადი ნომრით უკვე არსებობს"
                 Return View(Mcard)
             End If
 
-            If MYmodul.EXECsqlscalar(String.Format("select count(*) from tblcard where c_phone='{0}'", Mcard.Number.ToString.Trim.Replace("'", "''")), True) > 0 Then
+            If MYmodul.EXECsqlscalar(String.Format("select count(*) from tblcard where c_phone='{0}'", Mcard.Number.Trim.Replace("'", "''")), True) > 0 Then
                 ViewData("ERR") = "მომხმარებელი მონიშნული ტელეფონის ნომრით უკვე არსებობს"
                 Return View(Mcard)
             End If
